@@ -603,6 +603,8 @@ Partial Public Class frmMain
                 ' GetProcessById throws when no process has this ID, so an exception means the
                 ' host has closed.
                 pp = Process.GetProcessById(ppid)
+                ' Under Mono an undisposed Process keeps answering for an exited ID.
+                pp.Dispose()
             Catch ex As Exception
                 pp = Nothing
             End Try
