@@ -296,7 +296,10 @@ Partial Public Class frmMain
         End Function
 
         Public Shared Sub ActiveateParentWindow()
-
+            ' As in sendMessageToWindow, nothing is done without a parent handle.
+            If (parentHandle <> 0) Then
+                SetForegroundWindow(New IntPtr(parentHandle))
+            End If
         End Sub
     End Class
 
