@@ -1,5 +1,3 @@
-Imports AudioSoundRecorder
-
 ' Jobs 1, 2 and 7 run SelbeLix.exe as a child process, as the host starts it. Jobs 3 to 6 deliver the
 ' host's WM_COPYDATA messages into a frmMain's WndProc, since Mono has no cross-process messages.
 Public Class ProgramTests
@@ -47,6 +45,10 @@ Public Class ProgramTests
         form.Show()
         frmMain.Operate.startRecording(args, frmMain.SpectrumArgs.parseArgs("0|100|3"))
         Return form
+    End Function
+
+    Private Shared Function MicrophoneArgs() As frmMain.RecordingArgs
+        Return frmMain.RecordingArgs.parseArgs(RecordingArgument("Stand-in Microphone", "wav", NewFile()))
     End Function
 
     Private Shared Function Icon(ByVal file As String) As Bitmap
@@ -102,8 +104,7 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub PauseAndResumeFollowTheStateAndTurnTheIcon()
-        Dim file = NewFile()
-        Using form = RecordingForm(frmMain.RecordingArgs.parseArgs(RecordingArgument("Stand-in Microphone", "wav", file)))
+        Using form = RecordingForm(MicrophoneArgs())
             Dim recorder = frmMain.Operate.audioRecorder
             form.Deliver(frmMain.MessageType.msgPauseRecording)
             Assert.Equal(enumRecorderStates.REC_PAUSED, recorder.Status)
@@ -118,12 +119,13 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub StopLeavesTheFinishedRecordingInTheFile()
-        Dim file = NewFile()
-        Using form = RecordingForm(frmMain.RecordingArgs.parseArgs(RecordingArgument("Stand-in Microphone", "wav", file)))
+        ' The RecordingStopped handler, which ends the process, waits for a message loop; none runs here.
+        Dim args = MicrophoneArgs()
+        Using form = RecordingForm(args)
             Threading.Thread.Sleep(200)
             form.Deliver(frmMain.MessageType.msgStopRecording)
             Assert.Equal(enumRecorderStates.REC_STOPPED, frmMain.Operate.audioRecorder.Status)
-            Dim wav = IO.File.ReadAllBytes(file)
+            Dim wav = IO.File.ReadAllBytes(args.file)
             Assert.Equal("RIFF", Text.Encoding.ASCII.GetString(wav, 0, 4))
             Assert.Equal(wav.Length - 44, BitConverter.ToInt32(wav, 40))
             Assert.True(wav.Length - 44 >= 176400 \ 5)
@@ -132,7 +134,7 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub BackgroundMessageChangesTheSpectrumUnlessNotNumeric()
-        Using form = RecordingForm(frmMain.RecordingArgs.parseArgs(RecordingArgument("Stand-in Microphone", "wav", NewFile())))
+        Using form = RecordingForm(MicrophoneArgs())
             form.Deliver(frmMain.MessageType.msgChangeSpectrumBackColor & "255")
             Assert.Equal(Color.FromArgb(255, 0, 0), frmMain.Operate.audioRecorder.DisplaySpectrum.ColorBackground)
             form.Deliver(frmMain.MessageType.msgChangeSpectrumBackColor & "blue")
