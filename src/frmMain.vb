@@ -286,8 +286,9 @@ Partial Public Class frmMain
 
                 b = SendMessage(a, WM_COPYDATA, 0, cd)
 
-                ' With no parent handle nothing is sent and the result is False.
-                Return b = 0
+                ' The host returns nonzero when it handled the message. With no parent handle
+                ' nothing is sent and the result is False.
+                Return b <> 0
             Else
                 Return False
             End If
@@ -446,8 +447,8 @@ Partial Public Class frmMain
 
         Public Shared Sub pauseRecording()
             Dim a = audioRecorder
-            ' Messages that arrive in the wrong state are ignored. For example, stop while paused
-            ' does nothing.
+            ' Messages that arrive in the wrong state are ignored. For example, resume while
+            ' recording does nothing.
             If (a.Status = AudioSoundRecorder.enumRecorderStates.REC_RECORDING) Then
                 a.Pause()
             End If
@@ -455,7 +456,8 @@ Partial Public Class frmMain
 
         Public Shared Sub stopRecording()
             Dim a = audioRecorder
-            If (a.Status = AudioSoundRecorder.enumRecorderStates.REC_RECORDING) Then
+            ' A paused recording is stopped too, so that it is finished and its file released.
+            If (a.Status = AudioSoundRecorder.enumRecorderStates.REC_RECORDING OrElse a.Status = AudioSoundRecorder.enumRecorderStates.REC_PAUSED) Then
                 a.Stop()
             End If
         End Sub

@@ -103,17 +103,18 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub PauseAndResumeFollowTheStateAndTurnTheIcon()
+    Public Sub PauseAndResumeTurnTheIconAndStopEndsAPausedRecording()
         Using form = RecordingForm(MicrophoneArgs())
             Dim recorder = frmMain.Operate.audioRecorder
             form.Deliver(frmMain.MessageType.msgPauseRecording)
             Assert.Equal(enumRecorderStates.REC_PAUSED, recorder.Status)
             Assert.Equal(Icon("microphonePaused.png").Size, frmMain.Operate.Pic.Image.Size)
-            form.Deliver(frmMain.MessageType.msgStopRecording)
-            Assert.Equal(enumRecorderStates.REC_PAUSED, recorder.Status)
             form.Deliver(frmMain.MessageType.msgResumeRecording)
             Assert.Equal(enumRecorderStates.REC_RECORDING, recorder.Status)
             Assert.Equal(Icon("microphone.png").Size, frmMain.Operate.Pic.Image.Size)
+            form.Deliver(frmMain.MessageType.msgPauseRecording)
+            form.Deliver(frmMain.MessageType.msgStopRecording)
+            Assert.Equal(enumRecorderStates.REC_STOPPED, recorder.Status)
         End Using
     End Sub
 
