@@ -447,8 +447,8 @@ Partial Public Class frmMain
 
         Public Shared Sub pauseRecording()
             Dim a = audioRecorder
-            ' Messages that arrive in the wrong state are ignored. For example, resume while
-            ' recording does nothing.
+            ' Messages that arrive in the wrong state are ignored. For example, pause while
+            ' paused does nothing.
             If (a.Status = AudioSoundRecorder.enumRecorderStates.REC_RECORDING) Then
                 a.Pause()
             End If
