@@ -296,7 +296,7 @@ Partial Public Class frmMain
 
         End Function
 
-        Public Shared Sub ActiveateParentWindow()
+        Public Shared Sub ActivateParentWindow()
             ' As in sendMessageToWindow, nothing is done without a parent handle.
             If (parentHandle <> 0) Then
                 SetForegroundWindow(New IntPtr(parentHandle))
@@ -597,7 +597,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub appActive() Handles MyBase.Activated
-        WinAPI.ActiveateParentWindow()
+        WinAPI.ActivateParentWindow()
     End Sub
 
     Private Sub timerMonitor_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerMonitor.Tick
@@ -648,7 +648,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub appClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Click, picSpectrum.Click, pic.Click
-        WinAPI.ActiveateParentWindow()
+        WinAPI.ActivateParentWindow()
     End Sub
 
 End Class
