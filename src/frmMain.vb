@@ -337,7 +337,7 @@ Partial Public Class frmMain
         End Sub
 
         Private Shared Sub RecordingPaused(ByVal sender As Object, ByVal e As EventArgs)
-            Pic.Image = My.Resources.microphonePausedpng
+            Pic.Image = My.Resources.microphonePaused
         End Sub
 
         Private Shared Sub RecordingResumed(ByVal sender As Object, ByVal e As EventArgs)

@@ -17,9 +17,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend ReadOnly Property microphonePausedpng() As System.Drawing.Bitmap
+        Friend ReadOnly Property microphonePaused() As System.Drawing.Bitmap
             Get
-                Return CType(ResourceManager.GetObject("microphonePausedpng"), System.Drawing.Bitmap)
+                Return CType(ResourceManager.GetObject("microphonePaused"), System.Drawing.Bitmap)
             End Get
         End Property
     End Module
