@@ -271,10 +271,10 @@ Partial Public Class frmMain
         End Function
 
         Public Shared Function sendMessageToWindow(ByVal messageType As String, Optional ByVal message As String = "") As Boolean
-            Dim a As Integer = parentHandle
-            Dim b As Integer
+            Dim hWnd As Integer = parentHandle
+            Dim result As Integer
             Dim cd As COPYDATASTRUCT
-            If (a <> 0) Then
+            If (hWnd <> 0) Then
                 Dim v As Byte() = System.Text.Encoding.Default.GetBytes(messageType & message)
                 Dim byteCounts As Integer = v.Length
                 cd.lpData = messageType & message
@@ -284,11 +284,11 @@ Partial Public Class frmMain
                 ' 3.
                 cd.cbData = byteCounts + 1
 
-                b = SendMessage(a, WM_COPYDATA, 0, cd)
+                result = SendMessage(hWnd, WM_COPYDATA, 0, cd)
 
                 ' The host returns nonzero when it handled the message. With no parent handle
                 ' nothing is sent and the result is False.
-                Return b <> 0
+                Return result <> 0
             Else
                 Return False
             End If
@@ -446,36 +446,36 @@ Partial Public Class frmMain
         End Sub
 
         Public Shared Sub pauseRecording()
-            Dim a = audioRecorder
+            Dim recorder = audioRecorder
             ' Messages that arrive in the wrong state are ignored. For example, pause while
             ' paused does nothing.
-            If (a.Status = AudioSoundRecorder.enumRecorderStates.REC_RECORDING) Then
-                a.Pause()
+            If (recorder.Status = AudioSoundRecorder.enumRecorderStates.REC_RECORDING) Then
+                recorder.Pause()
             End If
         End Sub
 
         Public Shared Sub stopRecording()
-            Dim a = audioRecorder
+            Dim recorder = audioRecorder
             ' A paused recording is stopped too, so that it is finished and its file released.
-            If (a.Status = AudioSoundRecorder.enumRecorderStates.REC_RECORDING OrElse a.Status = AudioSoundRecorder.enumRecorderStates.REC_PAUSED) Then
-                a.Stop()
+            If (recorder.Status = AudioSoundRecorder.enumRecorderStates.REC_RECORDING OrElse recorder.Status = AudioSoundRecorder.enumRecorderStates.REC_PAUSED) Then
+                recorder.Stop()
             End If
         End Sub
 
         Public Shared Sub resumeRecording()
-            Dim a = audioRecorder
-            If (a.Status = AudioSoundRecorder.enumRecorderStates.REC_PAUSED) Then
-                a.Resume()
+            Dim recorder = audioRecorder
+            If (recorder.Status = AudioSoundRecorder.enumRecorderStates.REC_PAUSED) Then
+                recorder.Resume()
             End If
         End Sub
 
         Public Shared Sub changeBackColor(ByVal content As String)
-            Dim a As AudioSoundRecorder.AudioSoundRecorder = audioRecorder
+            Dim recorder As AudioSoundRecorder.AudioSoundRecorder = audioRecorder
 
 
             ' content is the COLORREF from an "08" message. Non-numeric content is ignored.
             If (IsNumeric(content)) Then
-                a.DisplaySpectrum.ColorBackground = Tools.UInteger2Color(CType(content, UInteger))
+                recorder.DisplaySpectrum.ColorBackground = Tools.UInteger2Color(CType(content, UInteger))
             End If
 
         End Sub
