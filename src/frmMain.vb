@@ -57,7 +57,7 @@ Partial Public Class frmMain
                     ' comparing with the host's device name. If every byte is zero, b_l stays
                     ' Nothing, GetString throws, and the result is "".
                     For i = 0 To b.Length - 1
-                        If (b(i).ToString() <> 0) Then
+                        If (b(i) <> 0) Then
                             ReDim Preserve b_l(i)
                             b_l(i) = b(i)
                         End If
@@ -352,7 +352,7 @@ Partial Public Class frmMain
                 .InitRecordingSystem()
 
                 '设置录音模式
-                audioRecorder.SetRecordingMode(AudioSoundRecorder.enumRecordingModes.RECORD_DIRECT_SHOW)
+                .SetRecordingMode(AudioSoundRecorder.enumRecordingModes.RECORD_DIRECT_SHOW)
 
                 Dim format = _recordingArgs.format
 
