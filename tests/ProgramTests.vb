@@ -1,5 +1,6 @@
-' Jobs 1, 2 and 7 run SelbeLix.exe as a child process, as the host starts it. Jobs 3 to 6 deliver the
-' host's WM_COPYDATA messages into a frmMain's WndProc, since Mono has no cross-process messages.
+' The start, the start without arguments and the host watch run SelbeLix.exe as a child process, as the
+' host starts it. The other tests deliver the host's WM_COPYDATA messages into a frmMain's WndProc, since
+' Mono has no cross-process messages.
 Public Class ProgramTests
 
     Private Class HostedForm
